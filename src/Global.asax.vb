@@ -475,3 +475,22 @@ Public Class Global_WebPhoneAPI
     End Class
 
 End Class
+
+' The application that Global.asax names: hands the connection string to the data helpers and sends each request, by path, to its handler.
+Public Class Global_asax
+    Inherits HttpApplication
+
+    Sub Application_Start()
+        HelpersObnorelPublic.SQL2.ConnectionString = WebConfigurationManager.ConnectionStrings("shop").ConnectionString
+    End Sub
+
+    Sub Application_BeginRequest()
+        Select Case Request.Path.ToLower
+            Case "/licensing" : Global_services_licensing.Response.ResponseCustomerLicenseKeys()
+            Case "/licensing/all" : Global_services_licensing.Response.DevTemp.ResponseAllShopLicenses()
+            Case "/webphoneapi" : Global_WebPhoneAPI.Handler.HandleRequest()
+            Case Else : Return
+        End Select
+        CompleteRequest()
+    End Sub
+End Class
