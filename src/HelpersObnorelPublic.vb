@@ -1,7 +1,3 @@
-Imports System.Web
-Imports System.Data
-Imports System.IO
-
 ' The helper library that the services call: SQL on the shop's MariaDB database, rows to objects, the
 ' (encrypted) byte transport, streams, HTTP answers, lists to strings and XML.
 Public Class HelpersObnorelPublic
