@@ -211,7 +211,7 @@ Public Class Global_services_licensing
                     Dim dtLicenses = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(licensesTableName, "*", orderBY:=HelpersObnorelPublic.SQL2.OrderBY.ASC, whereStament:=licensesWhereStament, limit:=limit)
                     Dim licenses = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(dtLicenses)
                     Dim licenseKeys As New ArrayList(licenses.Select(Function(x) x.LicenseKey).ToArray)
-                    Dim whereLicensePhosneIDs = String.Format("LicenseKey IN ({0})", HelpersObnorelPublic.Common.ArrayToString(licenseKeys, ",", "'", "'"))
+                    Dim whereLicensePhosneIDs = If(licenseKeys.Count = 0, "FALSE", String.Format("LicenseKey IN ({0})", HelpersObnorelPublic.Common.ArrayToString(licenseKeys, ",", "'", "'")))
                     Dim dtLicensePhoneIDs = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.shop_licenses_phoneids), whereLicensePhosneIDs, "")
                     Dim licensePhoneIDs = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(dtLicensePhoneIDs)
                     For Each x In licenses
@@ -353,7 +353,6 @@ Public Class Global_WebPhoneAPI
                     End Try
                 End If
                 If Xsettings > "" Then
-                    Xsettings = System.Web.HttpUtility.UrlDecode(Xsettings)
                     RequestSettingsXML = New Xml.XmlDocument
                     RequestSettingsXML.XmlResolver = Nothing
                     Try
@@ -431,7 +430,7 @@ Public Class Global_WebPhoneAPI
                 Xsettings = HelpersObnorelPublic.XML.Converts.IndentXML(DBSettingsXML)
                 Dim fv As New List(Of HelpersObnorelPublic.SQL2.FieldValue)
                 fv.Add(New HelpersObnorelPublic.SQL2.FieldValue("settings", Xsettings))
-                Dim result = HelpersObnorelPublic.SQL2.SaveRow(Global_WebPhoneAPI.DB_Tables.web_phone_api_users, fv, "GUID", GUID, False)
+                Dim result = DBSettingsXML IsNot Nothing AndAlso HelpersObnorelPublic.SQL2.SaveRow(Global_WebPhoneAPI.DB_Tables.web_phone_api_users, fv, "GUID", GUID, False)
 
                 Dim returnResult As New Global_WebPhoneAPI.Structures.Response.SaveSettings
                 returnResult.saved = result

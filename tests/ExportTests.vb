@@ -22,7 +22,10 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub WithoutImportAll_OnlyTheNamedCustomerNumbers()
+    Public Sub WithoutImportAll_OnlyTheNamedCustomerNumbers_NoneGivesAnEmptyList()
+        Host.Execute("DELETE FROM shop_licenses WHERE CustomerNumber IN (4060000, 4330871, 4163872, 4162784, 4339609, 4162217)")
+        Assert.Empty(Export(Host.NewGUID(), importAll:=False).LicenseCodes)
+
         Dim named = Host.CreateLicense(Host.NewGUID(), customerNumber:="4060000")
         Dim other = Host.CreateLicense(Host.NewGUID(), customerNumber:="4060001")
 
