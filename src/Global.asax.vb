@@ -204,15 +204,15 @@ Public Class Global_services_licensing
                 End Try
                 If responseData.Exception Is Nothing Then
                     Dim licensesTableName = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.shop_licenses)
-                    Dim licensesWhereStament = "LENGTH(ShopInvoiceGUID)>0"
+                    Dim licensesWhereStatement = "LENGTH(ShopInvoiceGUID)>0"
                     If Not importAll Then
-                        licensesWhereStament &= " AND LENGTH(ShopInvoiceGUID)>0 AND CustomerNumber IN (4060000, 4330871, 4163872, 4162784, 4339609, 4162217)"
+                        licensesWhereStatement &= " AND LENGTH(ShopInvoiceGUID)>0 AND CustomerNumber IN (4060000, 4330871, 4163872, 4162784, 4339609, 4162217)"
                     End If
-                    Dim dtLicenses = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(licensesTableName, "*", orderBY:=HelpersObnorelPublic.SQL2.OrderBY.ASC, whereStament:=licensesWhereStament, limit:=limit)
+                    Dim dtLicenses = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(licensesTableName, "*", orderBY:=HelpersObnorelPublic.SQL2.OrderBY.ASC, whereStatement:=licensesWhereStatement, limit:=limit)
                     Dim licenses = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCode)(dtLicenses)
                     Dim licenseKeys As New ArrayList(licenses.Select(Function(x) x.LicenseKey).ToArray)
-                    Dim whereLicensePhosneIDs = If(licenseKeys.Count = 0, "FALSE", String.Format("LicenseKey IN ({0})", HelpersObnorelPublic.Common.ArrayToString(licenseKeys, ",", "'", "'")))
-                    Dim dtLicensePhoneIDs = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.shop_licenses_phoneids), whereLicensePhosneIDs, "")
+                    Dim whereLicensePhoneIDs = If(licenseKeys.Count = 0, "FALSE", String.Format("LicenseKey IN ({0})", HelpersObnorelPublic.Common.ArrayToString(licenseKeys, ",", "'", "'")))
+                    Dim dtLicensePhoneIDs = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.shop_licenses_phoneids), whereLicensePhoneIDs, "")
                     Dim licensePhoneIDs = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(dtLicensePhoneIDs)
                     For Each x In licenses
                         x.LicenseCodesPhoneIDs = licensePhoneIDs.FindAll(Function(y) y.LicenseKey = x.LicenseKey)

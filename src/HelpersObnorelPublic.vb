@@ -45,32 +45,32 @@ Public Class HelpersObnorelPublic
             Return command
         End Function
 
-        Private Shared Function SelectSql(fields As String, tableName As String, whereStament As String, Optional orderBY As String = "", Optional limit As Integer = 0) As String
+        Private Shared Function SelectSql(fields As String, tableName As String, whereStatement As String, Optional orderBY As String = "", Optional limit As Integer = 0) As String
             Dim sql = String.Format("SELECT {0} FROM {1}", fields, tableName)
-            If whereStament > "" Then sql &= " WHERE " & whereStament
+            If whereStatement > "" Then sql &= " WHERE " & whereStatement
             If orderBY > "" Then sql &= " ORDER BY " & orderBY
             If limit > 0 Then sql &= " LIMIT " & limit
             Return sql
         End Function
 
         ' Rows ordered by their first field; a limit of 0 takes them all.
-        Public Shared Function SELECT_FROM_TABLE(tableName As String, fields As String, Optional orderBY As OrderBY = OrderBY.ASC, Optional whereStament As String = "", Optional limit As Integer = 0) As DataTable
-            Return Query(SelectSql(fields, tableName, whereStament, "1 " & orderBY.ToString, limit))
+        Public Shared Function SELECT_FROM_TABLE(tableName As String, fields As String, Optional orderBY As OrderBY = OrderBY.ASC, Optional whereStatement As String = "", Optional limit As Integer = 0) As DataTable
+            Return Query(SelectSql(fields, tableName, whereStatement, "1 " & orderBY.ToString, limit))
         End Function
 
-        Public Shared Function SELECT_FROM_TABLE(tableName As String, whereStament As String, orderByField As String) As DataTable
-            Return Query(SelectSql("*", tableName, whereStament, orderByField))
+        Public Shared Function SELECT_FROM_TABLE(tableName As String, whereStatement As String, orderByField As String) As DataTable
+            Return Query(SelectSql("*", tableName, whereStatement, orderByField))
         End Function
 
         ' The first row that fits, or Nothing.
-        Public Shared Function SELECT_ROW_FROM_TABLE(tableName As String, whereStament As String, limitOne As Boolean) As DataRow
-            Dim rows = Query(SelectSql("*", tableName, whereStament, limit:=If(limitOne, 1, 0))).Rows
+        Public Shared Function SELECT_ROW_FROM_TABLE(tableName As String, whereStatement As String, limitOne As Boolean) As DataRow
+            Dim rows = Query(SelectSql("*", tableName, whereStatement, limit:=If(limitOne, 1, 0))).Rows
             Return If(rows.Count > 0, rows(0), Nothing)
         End Function
 
         ' The field of the first row that fits, as type, or Nothing.
-        Public Shared Function SELECT_SCALAR_FROM_TABLE(tableName As String, field As String, whereStament As String, type As Type) As Object
-            Dim rows = Query(SelectSql(field, tableName, whereStament, limit:=1)).Rows
+        Public Shared Function SELECT_SCALAR_FROM_TABLE(tableName As String, field As String, whereStatement As String, type As Type) As Object
+            Dim rows = Query(SelectSql(field, tableName, whereStatement, limit:=1)).Rows
             If rows.Count = 0 OrElse IsDBNull(rows(0)(0)) Then Return Nothing
             Return Convert.ChangeType(rows(0)(0), type)
         End Function
