@@ -249,7 +249,7 @@ Public Class Global_WebPhoneAPI
         End With
     End Sub
 
-    Public Shared Sub ResponseJSONPObject_XXX(obj As Object)
+    Public Shared Sub ResponseJSONObject(obj As Object)
         Dim json As String = Newtonsoft.Json.JsonConvert.SerializeObject(obj, Newtonsoft.Json.Formatting.None)
 
         With HttpContext.Current.Response
@@ -464,7 +464,7 @@ Public Class Global_WebPhoneAPI
                     returnResult.settings = IIf(dbUser.isActive, dbUser.settings, "")
                     returnResult.buddies = dbUserBuddies
 
-                    ResponseJSONPObject_XXX(returnResult)
+                    ResponseJSONObject(returnResult)
 
                 End If
 
