@@ -12,7 +12,6 @@ Public Class Global_services_licensing
             rootException = New Exception(newExceptionMessage, rootException)
         End Sub
         Public Shared Sub ResponseCustomerLicenseKeys()
-            Dim request = HttpContext.Current.Request
             Dim encryptionKey = "ENCRYPTION_KEY_PLACEHOLDER"
             Dim inputBytes() As Byte = HelpersObnorelPublic.InOut.StreamToByteArray(HttpContext.Current.Request.InputStream, HttpContext.Current.Request.ContentLength)
             If inputBytes IsNot Nothing AndAlso inputBytes.Length > 0 Then
@@ -53,11 +52,8 @@ Public Class Global_services_licensing
                             outputBytes = HelpersObnorelPublic.Data.SerializeObject(license, True, encryptionKey)
 
                         Case AutoprovSharedLibs.Structures.Licensing.RequestType.GetCustomerLicenseKey_v2
-                            Dim shopInvoiceGUID As String
-                            Dim articleGUID As String
                             Dim customerNumber As String
                             Dim invoiceNumber As String
-                            Dim isActive As Boolean
                             Dim quantity As Integer
                             Dim articleGroup As String
                             Dim schemeGUID As String
@@ -68,11 +64,8 @@ Public Class Global_services_licensing
                             Dim lastname As String
                             Dim company As String
 
-                            shopInvoiceGUID = requestData.ShopInvoiceGUID
-                            articleGUID = requestData.ArticleGUID
                             customerNumber = requestData.CustomerNumber
                             invoiceNumber = requestData.InvoiceNumber
-                            isActive = requestData.isActive
                             articleGroup = requestData.BrandIndex
                             schemeGUID = requestData.SchemeGUID
                             licenseDate = requestData.LicenseDate
